@@ -155,8 +155,8 @@ Public Class FileSystemTreeNodeIconManager
   Public Sub AbortUpdatingIcons()
     Dim i As Integer
 
-    ' Workers check this shared flag before each node. It is not cleared here or by Reset, so
-    ' workers started afterwards stop at once.
+    ' Workers check this shared flag before each node. It is cleared once they are stopped, so
+    ' workers started afterwards run.
     Me.m_abortAllThreads = True
     For i = 0 To MAX_ICON_THREADS - 1
       If Me.m_iconThread(i) IsNot Nothing Then
@@ -170,6 +170,7 @@ Public Class FileSystemTreeNodeIconManager
         End If
       End If
     Next
+    Me.m_abortAllThreads = False
   End Sub
 
   ''' <summary>

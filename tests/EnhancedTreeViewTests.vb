@@ -81,4 +81,12 @@ Public Class EnhancedTreeViewTests
   Public Sub ANodeForAMissingPathThrows()
     Assert.Throws(Of FileSystemTreeNodeException)(Function() New FileSystemTreeNode(Path.Combine(tree.Folder, "missing")))
   End Sub
+
+  <Fact>
+  Public Sub IconsAreExtractedAgainAfterAnAbort()
+    tree.AbortUpdatingIcons()
+    tree.MakeEntries("a.txt")
+    tree.ExpandFolder()
+    Assert.True(tree.WaitFor(Function() tree.Child("a.txt").ImageIndex > Index.Unknown))
+  End Sub
 End Class
