@@ -142,8 +142,9 @@ Public Class FileSystemTreeNodeIconManager
     ' A new worker starts only when the current slot is empty or its thread has finished.
     ' Otherwise this call starts nothing.
     If t Is Nothing OrElse Not t.IsAlive Then
-      Me.m_nextThreadIndex += 1
       t = New Thread(New ThreadStart(AddressOf Me.populateIconsThread))
+      Me.m_iconThread(Me.m_nextThreadIndex) = t
+      Me.m_nextThreadIndex += 1
       t.Start()
     End If
   End Sub

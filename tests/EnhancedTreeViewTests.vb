@@ -89,4 +89,14 @@ Public Class EnhancedTreeViewTests
     tree.ExpandFolder()
     Assert.True(tree.WaitFor(Function() tree.Child("a.txt").ImageIndex > Index.Unknown))
   End Sub
+
+  <Fact>
+  Public Sub AnAbortStopsTheRunningWorker()
+    tree.MakeEntries(Enumerable.Range(0, 60).Select(Function(i) i & ".txt").ToArray())
+    tree.ExpandFolder()
+    tree.AbortUpdatingIcons()
+    Dim files As IEnumerable(Of TreeNode) = tree.Nodes(0).Nodes.Cast(Of TreeNode)()
+    tree.WaitFor(Function() files.All(Function(node) node.ImageIndex > Index.Unknown), 2)
+    Assert.Contains(files, Function(node) node.ImageIndex = Index.Unknown)
+  End Sub
 End Class
