@@ -531,7 +531,7 @@ Public Class FileSystemTreeNodeIconManager
           in_iaia(i).Item.SelectedImageIndex = imageIndex
           ' Executables are never cached by extension, because each one carries its own icon.
           If Not ext.Equals(".exe") Then
-            m_iconCache.Add(ext, imageIndex)
+            m_iconCache.Add(ext, in_iaia(i).Item.ImageIndex)
           End If
         End If
       End If

@@ -99,4 +99,12 @@ Public Class EnhancedTreeViewTests
     tree.WaitFor(Function() files.All(Function(node) node.ImageIndex > Index.Unknown), 2)
     Assert.Contains(files, Function(node) node.ImageIndex = Index.Unknown)
   End Sub
+
+  <Fact>
+  Public Sub FilesOfOneTypeShareTheCachedSmallIcon()
+    tree.MakeEntries("a.txt", "b.txt")
+    tree.ExpandFolder()
+    Assert.True(tree.WaitFor(Function() tree.Child("a.txt").ImageIndex > Index.Unknown AndAlso tree.Child("b.txt").ImageIndex > Index.Unknown))
+    Assert.Equal(tree.Child("a.txt").ImageIndex, tree.Child("b.txt").ImageIndex)
+  End Sub
 End Class
