@@ -141,8 +141,10 @@ int SHGetFileInfoW(const uint16_t *wide_path, uint32_t attributes, void *info, u
             if (!image)
                 image = load_theme_icon(pixels, "mimetypes", "text-x-generic");
         }
-        if (image)
-            memcpy(info, &(GpImage){hold(image)}, sizeof image);
+        if (image) {
+            hold(image);
+            memcpy(info, &image, sizeof image);
+        }
         found = image != NULL;
     }
     free(path);
