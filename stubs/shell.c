@@ -36,7 +36,7 @@ static GpImage *held;
 static size_t held_count, held_size;
 static pthread_mutex_t held_lock = PTHREAD_MUTEX_INITIALIZER;
 
-static GpImage hold(GpImage image)
+static void hold(GpImage image)
 {
     pthread_mutex_lock(&held_lock);
     if (held_count == held_size) {
@@ -45,10 +45,10 @@ static GpImage hold(GpImage image)
     }
     held[held_count++] = image;
     pthread_mutex_unlock(&held_lock);
-    return image;
 }
 
-/* Converts a NUL-terminated string between encodings; the caller frees the result. */
+/* Converts in_len bytes of text between encodings into a NUL-terminated string; the caller
+ * frees the result. */
 static char *convert(const char *to, const char *from, const char *in, size_t in_len)
 {
     size_t out_len = in_len * 2 + 4;
@@ -86,7 +86,7 @@ static GpImage load_theme_icon(int size, const char *context, const char *name)
 {
     char path[512];
     snprintf(path, sizeof path, ICON_THEME "/%dx%d/%s/%s.png", size, size, context, name);
-    return access(path, R_OK) == 0 ? load_image(path) : NULL;
+    return load_image(path);
 }
 
 /* Finds the icon name of a file's MIME type: its extension in globs2, then that type's
