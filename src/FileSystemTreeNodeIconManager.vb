@@ -15,7 +15,7 @@ Public Class FileSystemTreeNodeIconManager
   Protected m_TreeControl As EnhancedTreeView
 
   ''' <summary>
-  ''' The TreeNodeCollection of nodes that will be examined to provide icon images.
+  ''' The TreeNodeCollection most recently handed to StartUpdatingIcons.
   ''' </summary>
   Private m_Nodes As System.Windows.Forms.TreeNodeCollection
 
@@ -134,15 +134,14 @@ Public Class FileSystemTreeNodeIconManager
       Me.m_nextThreadIndex = 0
     End If
 
-    ' All workers share m_Nodes. A worker that has not yet begun its loop enumerates whichever
-    ' collection the latest call stored.
+    ' Each worker is handed the collection of its own call, so a later call cannot swap it.
     Me.m_Nodes = in_Nodes
     t = Me.m_iconThread(Me.m_nextThreadIndex)
 
     ' A new worker starts only when the current slot is empty or its thread has finished.
     ' Otherwise this call starts nothing.
     If t Is Nothing OrElse Not t.IsAlive Then
-      t = New Thread(New ThreadStart(AddressOf Me.populateIconsThread))
+      t = New Thread(New ThreadStart(Sub() Me.populateIconsThread(in_Nodes)))
       Me.m_iconThread(Me.m_nextThreadIndex) = t
       Me.m_nextThreadIndex += 1
       t.Start()
@@ -369,14 +368,15 @@ Public Class FileSystemTreeNodeIconManager
   ''' </summary>
   ''' <remarks>This scans nodes in the TreeView that should have icons (.exe or unknown files)
   ''' and calls a private method to actually extract the icons.</remarks>
-  Protected Friend Sub populateIconsThread()
+  ''' <param name="in_Nodes">The tree nodes whose icons are to be extracted.</param>
+  Protected Friend Sub populateIconsThread(ByVal in_Nodes As System.Windows.Forms.TreeNodeCollection)
     Dim i As Integer
     ' Results are handed to the UI thread in batches of 15 to limit Invoke round trips. The array
     ' holds indices 0 to 14.
     Dim iaia(14) As ItemAndIcons
     Dim iai As ItemAndIcons
     Dim node As FileSystemTreeNode
-    For Each node In m_Nodes
+    For Each node In in_Nodes
       If Me.m_abortAllThreads Then Exit For
       iai.Item = node
       iai.PreCachedIndex = -1

@@ -84,7 +84,7 @@ Public Class EnhancedTreeViewTests
 
   <Fact>
   Public Sub IconsAreExtractedAgainAfterAnAbort()
-    tree.AbortUpdatingIcons()
+    tree.IconManager.AbortUpdatingIcons()
     tree.MakeEntries("a.txt")
     tree.ExpandFolder()
     Assert.True(tree.WaitFor(Function() tree.Child("a.txt").ImageIndex > Index.Unknown))
@@ -94,10 +94,23 @@ Public Class EnhancedTreeViewTests
   Public Sub AnAbortStopsTheRunningWorker()
     tree.MakeEntries(Enumerable.Range(0, 60).Select(Function(i) i & ".txt").ToArray())
     tree.ExpandFolder()
-    tree.AbortUpdatingIcons()
+    tree.IconManager.AbortUpdatingIcons()
     Dim files As IEnumerable(Of TreeNode) = tree.Nodes(0).Nodes.Cast(Of TreeNode)()
     tree.WaitFor(Function() files.All(Function(node) node.ImageIndex > Index.Unknown), 2)
     Assert.Contains(files, Function(node) node.ImageIndex = Index.Unknown)
+  End Sub
+
+  <Fact>
+  Public Sub TwoQuickUpdatesEachGiveIconsToTheirOwnNodes()
+    tree.MakeEntries("a.txt", "b.png")
+    Dim files() As TreeNode = {New FileSystemTreeNode(Path.Combine(tree.Folder, "a.txt")), New FileSystemTreeNode(Path.Combine(tree.Folder, "b.png"))}
+    files(1).Text = "b.png"
+    tree.Nodes.AddRange({files(0), New FileSystemTreeNode(tree.Folder)})
+    tree.Nodes(1).Nodes.Clear()
+    tree.Nodes(1).Nodes.Add(files(1))
+    tree.IconManager.StartUpdatingIcons(tree.Nodes)
+    tree.IconManager.StartUpdatingIcons(tree.Nodes(1).Nodes)
+    Assert.True(tree.WaitFor(Function() files.All(Function(node) node.ImageIndex > Index.Unknown)))
   End Sub
 
   <Fact>

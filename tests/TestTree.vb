@@ -22,9 +22,11 @@ Friend Class TestTree
     Me.OnDoubleClick(EventArgs.Empty)
   End Sub
 
-  Public Sub AbortUpdatingIcons()
-    Me.m_FSIconMgr.AbortUpdatingIcons()
-  End Sub
+  Public ReadOnly Property IconManager As FileSystemTreeNodeIconManager
+    Get
+      Return Me.m_FSIconMgr
+    End Get
+  End Property
 
   ''' <summary>Makes empty files (and, for names ending in "/", folders) in Folder.</summary>
   Public Sub MakeEntries(ByVal ParamArray in_names() As String)
