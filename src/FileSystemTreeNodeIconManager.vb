@@ -291,10 +291,9 @@ Public Class FileSystemTreeNodeIconManager
       ' at offset 0.
       largeIconHandle = Marshal.ReadIntPtr(buffer, 0)
 
-      ' Get Small Icon
+      ' Get Small Icon. On a failure below, Finally destroys the handles already taken.
       retVal = Win32Helper.SHGetFileInfoW(in_path, 0, buffer, SIZE_SHFILEINFO, SHGFI_ICON Or SHGFI_SMALLICON)
       If retVal = 0 Then
-        Win32Helper.DestroyIcon(largeIconHandle)
         Exit Sub
       End If
       smallIconHandle = Marshal.ReadIntPtr(buffer, 0)
@@ -302,8 +301,6 @@ Public Class FileSystemTreeNodeIconManager
       ' Get Selected Icon
       retVal = Win32Helper.SHGetFileInfoW(in_path, 0, buffer, SIZE_SHFILEINFO, SHGFI_ICON Or SHGFI_SMALLICON Or SHGFI_OPENICON)
       If retVal = 0 Then
-        Win32Helper.DestroyIcon(largeIconHandle)
-        Win32Helper.DestroyIcon(smallIconHandle)
         Exit Sub
       End If
       selectedIconHandle = Marshal.ReadIntPtr(buffer, 0)
@@ -511,11 +508,13 @@ Public Class FileSystemTreeNodeIconManager
     For i = 0 To in_count
       If in_iaia(i).PreCachedIndex <> -1 Then
         in_iaia(i).Item.ImageIndex = in_iaia(i).PreCachedIndex
+        in_iaia(i).Item.SelectedImageIndex = in_iaia(i).PreCachedIndex
       Else
         ext = Path.GetExtension(in_iaia(i).Item.Text).ToLower
         ' Check to see if we added the required icon while waiting to lock the thread.
         If m_iconCache.Contains(ext) Then
           in_iaia(i).Item.ImageIndex = CType(m_iconCache.Item(ext), Integer)
+          in_iaia(i).Item.SelectedImageIndex = in_iaia(i).Item.ImageIndex
         Else
           ' Add appends to the list, so the current count is the index the new image receives.
           imageIndex = m_TreeControl.ImageList.Images.Count
@@ -535,6 +534,10 @@ Public Class FileSystemTreeNodeIconManager
           End If
         End If
       End If
+      ' The image list holds bitmaps drawn from the icons, so the icons are released here.
+      If in_iaia(i).LargeIcon IsNot Nothing Then in_iaia(i).LargeIcon.Dispose()
+      If in_iaia(i).SmallIcon IsNot Nothing Then in_iaia(i).SmallIcon.Dispose()
+      If in_iaia(i).SelectedIcon IsNot Nothing Then in_iaia(i).SelectedIcon.Dispose()
     Next
   End Sub
 
