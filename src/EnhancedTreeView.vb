@@ -85,9 +85,7 @@ Public Class EnhancedTreeView
 
 	Protected Overrides Sub OnDoubleClick(ByVal e As EventArgs)
 		' MousePosition is in screen coordinates, but GetNodeAt needs client coordinates.
-		Dim p As Point = MousePosition
-		p = Me.PointToClient(p)
-		Dim node As TreeNode = Me.GetNodeAt(p)
+		Dim node As TreeNode = Me.GetNodeAt(Me.PointToClient(MousePosition))
 		' GetNodeAt returns Nothing outside any node, so NodeDoubleClicked is skipped there.
 		' DoubleClick is still raised below.
 		If node IsNot Nothing Then

@@ -273,7 +273,6 @@ Public Class FileSystemTreeNodeIconManager
     Dim largeIconHandle As IntPtr = IntPtr.Zero
     Dim smallIconHandle As IntPtr = IntPtr.Zero
     Dim selectedIconHandle As IntPtr = IntPtr.Zero
-    Dim tempIcon As Icon
 
     Try
       ' One buffer is reused for all three queries. Each call overwrites the handle that the
@@ -307,12 +306,9 @@ Public Class FileSystemTreeNodeIconManager
 
       ' Icons from FromHandle do not own their handles. The clones are what get returned, because
       ' the handles are destroyed in Finally.
-      tempIcon = Icon.FromHandle(largeIconHandle)
-      out_largeIcon = DirectCast(tempIcon.Clone, Icon)
-      tempIcon = Icon.FromHandle(smallIconHandle)
-      out_smallIcon = DirectCast(tempIcon.Clone, Icon)
-      tempIcon = Icon.FromHandle(selectedIconHandle)
-      out_selectedIcon = DirectCast(tempIcon.Clone, Icon)
+      out_largeIcon = DirectCast(Icon.FromHandle(largeIconHandle).Clone, Icon)
+      out_smallIcon = DirectCast(Icon.FromHandle(smallIconHandle).Clone, Icon)
+      out_selectedIcon = DirectCast(Icon.FromHandle(selectedIconHandle).Clone, Icon)
 
     Finally
       If Not buffer.Equals(IntPtr.Zero) Then
